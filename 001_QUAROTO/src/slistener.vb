@@ -498,6 +498,7 @@ Partial Public Class slistener
 
                     bytes = UDPListener.Receive(localEndPoint)
                     RemoteIP = localEndPoint.Address.ToString
+                    RemoteIpAdd = RemoteIP
                     data = Nothing
                     data += Encoding.ASCII.GetString(bytes, 0, bytes.Length)
 

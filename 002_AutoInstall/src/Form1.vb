@@ -38,7 +38,7 @@ Public Class Form1
             Microsoft.Win32.Registry.LocalMachine.OpenSubKey("system\CurrentControlSet\control\Session Manager\Environment", True).SetValue("SKIPIP", "YES")
             ' Needs the service key; otherwise OpenSubKey returns Nothing and this fails into the
             ' Catch.
-            Microsoft.Win32.Registry.LocalMachine.OpenSubKey("system\CurrentControlSet\control\Services\quaroto", True).SetValue("DelayedAutostart", 1)
+            Microsoft.Win32.Registry.LocalMachine.OpenSubKey("system\CurrentControlSet\Services\quaroto", True).SetValue("DelayedAutostart", 1)
             Shell("cmd.exe /c net start quaroto", AppWinStyle.Hide, True, -1)
             End
         Catch ex As Exception

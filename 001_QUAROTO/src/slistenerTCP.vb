@@ -37,12 +37,12 @@ Partial Public Class slistener
 
                     result = ProcessRequest(data)
                     handler.Send(Encoding.ASCII.GetBytes(result))
-                    handler.Shutdown(SocketShutdown.Both)
-                    handler.Close()
                     LogMsg = CStr(Convert.ToInt32(ClientRequest(0)) + 1) & "," & result & ",<EOF>"
                     If TraceRequest Then
                         LogRequest(LogMsg.ToString, False)
                     End If
+                    handler.Shutdown(SocketShutdown.Both)
+                    handler.Close()
                 Loop
             Catch ex As Exception
 

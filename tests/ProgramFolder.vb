@@ -102,18 +102,20 @@ Public Class ProgramFolder
         Return Process.Start(psi)
     End Function
 
-    ' Starts the service as the README does: mono-service, with its lock file (which holds its pid) in the folder.
+    ' Starts the service as the README does: mono-service, with its lock file in the folder.
     Public Sub Start(ByVal ParamArray env() As String)
         Run("mono-service", "-l:" & Path.Combine(Dir, "QUAROTO.lock") & " -d:" & Dir & " " & Path.Combine(Dir, "QUAROTO.exe"), env).WaitForExit()
+        Dim deadline As Date = Now.AddSeconds(20)
+        While Not Running() And Now < deadline
+            Thread.Sleep(100)
+        End While
     End Sub
 
-    Public ReadOnly Property Pid As String
-        Get
-            Return Log("QUAROTO.lock").Trim()
-        End Get
-    End Property
+    ' The service's pid is kept from its lock file, which mono-service removes while it stops.
+    Private Pid As String = ""
 
     Public Function Running() As Boolean
+        If Pid = "" Then Pid = Log("QUAROTO.lock").Trim()
         Return Pid <> "" AndAlso Directory.Exists("/proc/" & Pid)
     End Function
 
@@ -167,7 +169,10 @@ Public Class ProgramFolder
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Running() Then Signal("KILL")
+        If Running() Then
+            Signal("KILL")
+            WaitForExit()
+        End If
         Directory.Delete(Dir, True)
     End Sub
 End Class

@@ -25,6 +25,7 @@ Public Class ServiceTests
     Public Sub StopsOnSigtermAndOnTheStopClientsTerminateRequest()
         Using p As New ProgramFolder()
             p.Start()
+            Assert.StartsWith("Error, Remote Terminate is blocked. Hence, 127.0.0.2 cannot terminate", p.Send("-49999", "127.0.0.2"))
             Assert.Matches(Connected, p.Send("10"))
             p.Signal("TERM")
             Assert.True(p.WaitForExit())

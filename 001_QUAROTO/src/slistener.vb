@@ -241,6 +241,10 @@ Partial Public Class slistener
         Dim pRequest As Int64 = Convert.ToInt64(ClientRequest(0))
         Select Case pRequest
             Case -49999
+                If Array.IndexOf(ipHostInfo.AddressList, IPAddress.Parse(RemoteIP)) = -1 Then
+                    result = "Error, Remote Terminate is blocked. Hence, " & RemoteIP.ToString & " cannot terminate QUAROTO Service at " & ipAddress.ToString
+                    Exit Select
+                End If
                 result = "Terminated"
                 LogServerShutDetails()
                 Dim sendBuf As Byte() = Encoding.ASCII.GetBytes(result)

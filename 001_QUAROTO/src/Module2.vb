@@ -504,7 +504,6 @@ Module Module2
                     content = content & tline(t) & "| "
                 Next t
             End If
-            MsgBox(content)
             Return (content)
         Catch ex As Exception
             Return ("Error, " & ex.Message.ToString)

@@ -97,6 +97,14 @@ Public Class ServiceTests
             Assert.StartsWith("Error, ", p.Send("ABC"))
             Assert.Throws(Of Net.Sockets.SocketException)(Function() p.Send("10", waitSeconds:=0))
         End Using
+        ' A UDP port that another socket holds: every attempt fails to bind, and the program ends after the last.
+        Using p As New ProgramFolder("port_type udp", "autorecovery=yes"), holder As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
+            holder.ExclusiveAddressUse = True ' Mono reuses addresses by default
+            holder.Bind(New Net.IPEndPoint(Net.IPAddress.Any, p.Port))
+            p.Start()
+            Assert.True(p.WaitForExit())
+            Assert.Contains("Recovery attempts not successful for UDP Connection", p.Log("QUAROTO.log"))
+        End Using
     End Sub
 
     <Fact>

@@ -530,11 +530,13 @@ Partial Public Class slistener
                 LogServerException(result)
                 Dim sendBuf As Byte() = Encoding.ASCII.GetBytes(result)
 
-                UDPListener.Client.SendTo(sendBuf, localEndPoint)
-                UDPListener.Close()
+                If UDPListener IsNot Nothing AndAlso UDPListener.Client IsNot Nothing Then
+                    UDPListener.Client.SendTo(sendBuf, localEndPoint)
+                    UDPListener.Close()
+                End If
 
 
-                If TraceRequest Then
+                If TraceRequest AndAlso ClientRequest IsNot Nothing Then
                     LogMsg = "Exception: " & CStr(Convert.ToInt32(ClientRequest(0)) + 1) & result & " With Error code " & ex.Data.ToString & ". Restarted,<EOF>"
                     LogRequest(LogMsg.ToString, True)
                 End If

@@ -54,7 +54,7 @@ Partial Public Class slistener
                 End If
                 listener.Close()
 
-                If TraceRequest Then
+                If TraceRequest AndAlso ClientRequest IsNot Nothing Then
                     LogMsg = "Exception: " & CStr(Convert.ToInt32(ClientRequest(0)) + 1) & result & " With Error code " & ex.Data.ToString & ". Restarted,<EOF>"
                     LogRequest(LogMsg.ToString, True)
                 End If

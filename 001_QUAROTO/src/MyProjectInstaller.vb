@@ -50,12 +50,15 @@
         ' The host name is written only when no value exists, so a reinstall keeps an existing
         ' value.
         If MyReg = "" Then
+            SYSREG.Close()
             SYSREG = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("system\CurrentControlSet\control\Session Manager\Environment", True)
             SYSREG.SetValue("QUAROTO", System.Net.Dns.GetHostName)
         End If
+        SYSREG.Close()
         SYSREG = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("system\CurrentControlSet\control\Session Manager\Environment", True)
         ' This value is overwritten to YES on every install.
         SYSREG.SetValue("SKIPIP", "YES")
+        SYSREG.Close()
 
         ' The service is registered by now, but installing does not start it.
         Using mysrv As New System.ServiceProcess.ServiceController(QUAROTO_S.ServiceName)

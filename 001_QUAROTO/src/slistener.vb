@@ -46,9 +46,9 @@ Partial Public Class slistener
         Dim AddList() As IPAddress
         Dim UIPS As IPAddress
 
+        Dim SRead As Integer
         Try 'Read the config.ini file properly to know the administered settings.
             UDP = False
-            Dim SRead As Integer
             SRead = FreeFile()
             Dim ConfigFile As String
             ConfigFile = App & "\config.ini"
@@ -138,6 +138,7 @@ Partial Public Class slistener
             FileClose(SRead)
 
         Catch ex As Exception
+            FileClose(SRead)
             LogMsg = "Config.ini is NOT read properly or NOT available. Everything is OPEN for Remote users."
             LogListnerDetails(LogMsg)
         End Try 'Reading config.ini file ends here.
@@ -1018,9 +1019,9 @@ Partial Public Class slistener
     Public Shared Function LogRequest(ByVal data As String, ByVal PrintStamp As Boolean)
         Dim objLog As System.IO.TextWriter = File.AppendText(App & "\Trace.log")
         Dim strName As String = System.Net.Dns.GetHostName
-        Dim result As String = data.Substring(0, data.IndexOf("<EOF>"))
 
         Try
+            Dim result As String = data.Substring(0, data.IndexOf("<EOF>"))
             Dim RCode As Integer = Convert.ToInt32(data.Substring(0, data.IndexOf(",")))
             Dim ReqDesc As String = GetDesc(RCode)
             If Not result.IndexOf(",") = -1 Then

@@ -73,8 +73,6 @@ Public Class QUAROTO
 
     Public Shared Sub OnsTime(ByVal source As Object, ByVal e As ElapsedEventArgs)
         Dim client As New AsynchronousClient()
-
-        ' The argument is the string "-49999", formed from the negated integer literal.
-        client.StartClient((-49999).ToString())
+        client.StartClient(TERM.ToString())
     End Sub
 End Class ' End of QUAROTO class

@@ -241,7 +241,7 @@ Partial Public Class slistener
 
         Dim pRequest As Int64 = Convert.ToInt64(ClientRequest(0))
         Select Case pRequest
-            Case -49999
+            Case TERM
                 If Array.IndexOf(ipHostInfo.AddressList, IPAddress.Parse(RemoteIP)) = -1 Then
                     result = "Error, Remote Terminate is blocked. Hence, " & RemoteIP.ToString & " cannot terminate QUAROTO Service at " & ipAddress.ToString
                     Exit Select
@@ -258,13 +258,13 @@ Partial Public Class slistener
                     handler.Close()
                 End If
                 End
-            Case 10 '10; check whether client and product manager connection flows OK
-                result = Encode(11)
+            Case CHECK_CONNECTION '10; check whether client and product manager connection flows OK
+                result = Encode(CHECK_CONNECTION + 1)
 
-            Case 20 '20; Check whether the product is a valid product
+            Case CHECK_PRODUCT '20; Check whether the product is a valid product
                 result = CheckProduct(ClientRequest(1))
 
-            Case 0
+            Case RELEASE_LICENSE
                 '0; Log off the client
                 Dim UName As String
                 UName = "Not AVAILABLE"
@@ -280,20 +280,20 @@ Partial Public Class slistener
                     If Not RCounter = -1 Then
                         Array.Clear(LicenseCount, RCounter, 1)
                         LogLicDetails(UName, RemoteIP, ClientRequest(1), "Stop")
-                        result = Encode(1) 'License released
+                        result = Encode(RELEASE_LICENSE + 1) 'License released
                     Else
                         result = Encode(0) 'License was not there for release
                     End If
 
                 End If
 
-            Case 30 'Generate Product Key
+            Case GENERATE_PRODUCTKEY 'Generate Product Key
                 result = GenerateProductKey(ClientRequest(1), Convert.ToInt32(ClientRequest(2)))
 
-            Case 80 'Get Product Key
+            Case GETPRODUCTKEY 'Get Product Key
                 result = GenerateProductKey(ClientRequest(1), Convert.ToInt32(ClientRequest(2)))
 
-            Case 60
+            Case GETLICENSE_INFO
                 '60; Return license info
                 If (BlockAccessFLg And Not RestrictUsersFlg) = True Then
                     result = "Error, This information Is Not available as 'BlockAccess' env. variable is defined at QUAROTO Server."
@@ -301,7 +301,7 @@ Partial Public Class slistener
                     result = GetLicenseInfo(ClientRequest(1))
                 End If
 
-            Case 9001
+            Case DELETE_LOG
                 If (BlockRemoteDelLogFlg = True) And Not (RemoteIP.ToString = ipAddress.ToString) Then
                     result = "Error, Remote Log Delete is blocked. Hence, " & RemoteIP.ToString & " cannot delete Logfile from " & ipAddress.ToString
                 Else
@@ -316,7 +316,7 @@ Partial Public Class slistener
                     End If
 
                 End If
-            Case 40
+            Case INSTALL_LICENSE
                 result = InstallLicense(ClientRequest(1), ClientRequest(2))
                 Dim Machine As String = "Not Available"
                 If Not ClientRequest(3) = "" Then
@@ -326,7 +326,7 @@ Partial Public Class slistener
                     LogLicDetails(Machine, RemoteIP, ClientRequest(1), "License Installed")
                 End If
 
-            Case 50
+            Case CHECK_LICENSE
                 Dim UserName As String = "NOT AVAILABLE"
                 If ClientRequest.Length > 4 Then
                     UserName = UCase(ClientRequest(3))
@@ -395,37 +395,37 @@ Partial Public Class slistener
 
                     End If
                 End If
-            Case 70
+            Case RENEW_LICENSE
                 result = RenewLicense(ClientRequest(1))
 
-            Case 90
+            Case ANALYZELICENSE
                 result = AnalyseLicense(ClientRequest(1))
-            Case 100
+            Case LICENSE_USAGE_DETAILS
                 result = GetLicenseUsageDetails(ClientRequest(1))
-            Case 1600
+            Case IS_BORROWED
                 result = IsBorrowed5xx(ClientRequest(1))
-            Case 1000
+            Case CHECK_BORROWED
                 result = "Error, Unknown request CHECK_BORROWED for DALTATO License Manager version " & Module2.ProductVersion
-            Case 2000
+            Case BORROW_LICENSE
                 result = "Error, Unknown request BORROW_LICENSE for DALTATO License Manager version " & Module2.ProductVersion
-            Case 2600
+            Case BORROW_LICENSE_DETAILS
                 If BlockBorrowFlg Then
                     result = "Error, Licenses cannot be borrowed as 'BlockBorrow' env. variable is defined in QUAROTO server."
                 Else
                     result = BorrowLicenseDetails(ClientRequest(1))
                 End If
-            Case 3000
+            Case REGISTER_BORROW
                 result = "Error, Unknown request REGISTER_BORROW for DALTATO License Manager version " & Module2.ProductVersion
-            Case 3600
+            Case REGISTER_BORROW_DETAILS
                 result = Module2.RegisterBorrowDetails(ClientRequest(1), ClientRequest(2), ClientRequest(3), ClientRequest(4), ClientRequest(5), ClientRequest(6), ClientRequest(7))
                 Dim BorrowedUser As String = "Not available"
                 If ClientRequest.Length > 9 Then
                     BorrowedUser = ClientRequest(8)
                 End If
                 LogBorrowDetails(BorrowedUser, ClientRequest(4), ClientRequest(1), ClientRequest(7), "License Borrowed to ")
-            Case 4000
+            Case RETURN_BORROW
                 result = "Error, Unknown request RETURN_LICENSE for DALTATO License Manager version " & Module2.ProductVersion
-            Case 4600
+            Case RETURN_BORROWED_LICENSE
                 Dim Licen As String = IsBorrowed5xx(ClientRequest(1))
                 If Not Licen.IndexOf("Error") <> -1 And Licen = "1001" Then
                     result = Module2.ReturnBorrowed5xx(ClientRequest(1), ClientRequest(2))
@@ -439,17 +439,17 @@ Partial Public Class slistener
                     End If
                     LogBorrowDetails(Machine, MachineName, ClientRequest(1), pLicCount, "License Returned from ")
                 End If
-            Case 4900
+            Case GET_BORROWED_INFO
                 result = GetBorrowedInfo(ClientRequest(1))
-            Case 4950
+            Case GET_BORROWED_LIST
                 result = GetBorrowedList(ClientRequest(1), ClientRequest(2))
-            Case 110
+            Case DELETE_LICENSE
                 result = DeleteLicense(ClientRequest(1))
                 Dim Uname As String = ClientRequest(2)
                 If result = "TRUE" Then
                     LogLicDetails(Uname, RemoteIP, ClientRequest(1), "License Deleted")
                 End If
-            Case 140
+            Case DELETE_REMOTE_LICENSE
                 If BlockRemoteDelFlg = True And Not (RemoteIP.ToString = ipAddress.ToString) Then
                     result = "Error, Remote Delete is blocked. Hence, " & RemoteIP.ToString & " cannot delete license for " & ClientRequest(1) & " from " & ipAddress.ToString
                     Exit Select
@@ -460,25 +460,25 @@ Partial Public Class slistener
                         LogLicDetails(Uname, RemoteIP, ClientRequest(1), "License Deleted")
                     End If
                 End If
-            Case 5000
+            Case GET_ANALYSIS_RESULTS
                 result = GetAnalysisResults(ClientRequest(1))
-            Case 9000
+            Case GET_FULL_DETAILS
                 result = GetFullDetails(ClientRequest(1))
-            Case 9100
+            Case TROUBLE_SHOOT_INFO
                 result = TroubleShootInfo(ClientRequest(1))
-            Case 9110
+            Case DIAGNOSE
                 result = DiagnoseProduct(ClientRequest(1), ClientRequest(2))
-            Case 4700
+            Case INSTALL_BORROWED_LICENSE
                 result = InstallBorrowedLicense(ClientRequest(1), ClientRequest(2), ClientRequest(3), ClientRequest(4), ClientRequest(5), ClientRequest(6), ClientRequest(7), ClientRequest(8), ClientRequest(9), ClientRequest(10))
-            Case 4800
+            Case DELETE_BORROWED_LICENSE
                 result = DeleteBorrowedLicense(ClientRequest(1))
-            Case 130
+            Case MACHINE_INFO
                 result = MachineName & "," & MachineIP & "," & MACAddress
-            Case 150
+            Case REGISTER_CLIENT_INFO
                 result = RegisterClientInfo(ClientRequest(1), ClientRequest(2), ClientRequest(3), ClientRequest(4), ClientRequest(5), ClientRequest(6), ClientRequest(7))
-            Case 160
+            Case ISSUE_REGID
                 result = IssueRegId(ClientRequest(1))
-            Case 170 'Is Renew Possible
+            Case IS_RENEW_POSSIBLE 'Is Renew Possible
                 result = IsRenewPossible(ClientRequest(1))
 
             Case Else
@@ -866,149 +866,149 @@ Partial Public Class slistener
     End Function
 
     Public Shared Function GetDesc(ByVal RCode As Integer) As String
-        If RCode = -49999 Then
+        If RCode = TERM Then
             Return "Terminate"
-        ElseIf RCode = -49998 Then
+        ElseIf RCode = TERM + 1 Then
             Return "Ternimated"
-        ElseIf RCode = 0 Then
+        ElseIf RCode = RELEASE_LICENSE Then
             Return "Release License"
-        ElseIf RCode = 1 Then
+        ElseIf RCode = RELEASE_LICENSE + 1 Then
             Return "License released"
-        ElseIf RCode = 10 Then
+        ElseIf RCode = CHECK_CONNECTION Then
             Return "Check Connection"
-        ElseIf RCode = 11 Then
+        ElseIf RCode = CHECK_CONNECTION + 1 Then
             Return "Connected"
-        ElseIf RCode = 20 Then
+        ElseIf RCode = CHECK_PRODUCT Then
             Return "Check Product"
-        ElseIf RCode = 21 Then
+        ElseIf RCode = CHECK_PRODUCT + 1 Then
             Return "Product checked"
-        ElseIf RCode = 30 Then
+        ElseIf RCode = GENERATE_PRODUCTKEY Then
             Return "Generate Product Key"
-        ElseIf RCode = 31 Then
+        ElseIf RCode = GENERATE_PRODUCTKEY + 1 Then
             Return "Generated"
-        ElseIf RCode = 40 Then
+        ElseIf RCode = INSTALL_LICENSE Then
             Return "Install License start"
-        ElseIf RCode = 41 Then
+        ElseIf RCode = INSTALL_LICENSE + 1 Then
             Return "Insall License end"
-        ElseIf RCode = 50 Then
+        ElseIf RCode = CHECK_LICENSE Then
             Return "Check License"
-        ElseIf RCode = 51 Then
+        ElseIf RCode = CHECK_LICENSE + 1 Then
             Return "Checked"
-        ElseIf RCode = 60 Then
+        ElseIf RCode = GETLICENSE_INFO Then
             Return "License Info"
-        ElseIf RCode = 61 Then
+        ElseIf RCode = GETLICENSE_INFO + 1 Then
             Return "Info provided"
-        ElseIf RCode = 70 Then
+        ElseIf RCode = RENEW_LICENSE Then
             Return "Renew start"
-        ElseIf RCode = 71 Then
+        ElseIf RCode = RENEW_LICENSE + 1 Then
             Return "Renew end"
-        ElseIf RCode = 80 Then
+        ElseIf RCode = GETPRODUCTKEY Then
             Return "Get Product Key"
-        ElseIf RCode = 81 Then
+        ElseIf RCode = GETPRODUCTKEY + 1 Then
             Return "Product Key sent"
-        ElseIf RCode = 90 Then
+        ElseIf RCode = ANALYZELICENSE Then
             Return "Analyze License"
-        ElseIf RCode = 91 Then
+        ElseIf RCode = ANALYZELICENSE + 1 Then
             Return "Analyzed"
-        ElseIf RCode = 100 Then
+        ElseIf RCode = LICENSE_USAGE_DETAILS Then
             Return "Get usage details"
-        ElseIf RCode = 101 Then
+        ElseIf RCode = LICENSE_USAGE_DETAILS + 1 Then
             Return "Usage details sent"
-        ElseIf RCode = 110 Then
+        ElseIf RCode = DELETE_LICENSE Then
             Return "Delete License"
-        ElseIf RCode = 111 Then
+        ElseIf RCode = DELETE_LICENSE + 1 Then
             Return "License deleted"
-        ElseIf RCode = 120 Then
+        ElseIf RCode = VIEWLOG Then
             Return "View log start"
-        ElseIf RCode = 121 Then
+        ElseIf RCode = VIEWLOG + 1 Then
             Return "View log end"
-        ElseIf RCode = 130 Then
+        ElseIf RCode = MACHINE_INFO Then
             Return "Machine Info"
-        ElseIf RCode = 131 Then
+        ElseIf RCode = MACHINE_INFO + 1 Then
             Return "Machine Info sent"
-        ElseIf RCode = 140 Then
+        ElseIf RCode = DELETE_REMOTE_LICENSE Then
             Return "Delete Remote License"
-        ElseIf RCode = 141 Then
+        ElseIf RCode = DELETE_REMOTE_LICENSE + 1 Then
             Return "Remote License deleted"
-        ElseIf RCode = 150 Then
+        ElseIf RCode = REGISTER_CLIENT_INFO Then
             Return "Register Client Info"
-        ElseIf RCode = 151 Then
+        ElseIf RCode = REGISTER_CLIENT_INFO + 1 Then
             Return "Client info registered"
-        ElseIf RCode = 160 Then
+        ElseIf RCode = ISSUE_REGID Then
             Return "Issue Reg. ID"
-        ElseIf RCode = 161 Then
+        ElseIf RCode = ISSUE_REGID + 1 Then
             Return "Reg. Id issued"
-        ElseIf RCode = 170 Then
+        ElseIf RCode = IS_RENEW_POSSIBLE Then
             Return "Is Renew Possible"
-        ElseIf RCode = 171 Then
+        ElseIf RCode = IS_RENEW_POSSIBLE + 1 Then
             Return "Renewed"
-        ElseIf RCode = 1000 Then
+        ElseIf RCode = CHECK_BORROWED Then
             Return "Check Borrow"
-        ElseIf RCode = 1001 Then
+        ElseIf RCode = CHECK_BORROWED + 1 Then
             Return "Borrow checked"
-        ElseIf RCode = 2000 Then
+        ElseIf RCode = BORROW_LICENSE Then
             Return "Borrow License"
-        ElseIf RCode = 2001 Then
+        ElseIf RCode = BORROW_LICENSE + 1 Then
             Return "License Borrowed"
-        ElseIf RCode = 3000 Then
+        ElseIf RCode = REGISTER_BORROW Then
             Return "Register Borrow"
-        ElseIf RCode = 3001 Then
+        ElseIf RCode = REGISTER_BORROW + 1 Then
             Return "Registered"
-        ElseIf RCode = 4000 Then
+        ElseIf RCode = RETURN_BORROW Then
             Return "Return License Borrowed"
-        ElseIf RCode = 4001 Then
+        ElseIf RCode = RETURN_BORROW + 1 Then
             Return "Returned"
-        ElseIf RCode = 2600 Then
+        ElseIf RCode = BORROW_LICENSE_DETAILS Then
             Return "Borrowed Info"
-        ElseIf RCode = 2601 Then
+        ElseIf RCode = BORROW_LICENSE_DETAILS + 1 Then
             Return "Info sent"
-        ElseIf RCode = 1600 Then
+        ElseIf RCode = IS_BORROWED Then
             Return "Is borrwed"
-        ElseIf RCode = 1601 Then
+        ElseIf RCode = IS_BORROWED + 1 Then
             Return "Responded"
-        ElseIf RCode = 3600 Then
+        ElseIf RCode = REGISTER_BORROW_DETAILS Then
             Return "Register Borrow info"
-        ElseIf RCode = 3601 Then
+        ElseIf RCode = REGISTER_BORROW_DETAILS + 1 Then
             Return "Registered info"
-        ElseIf RCode = 4600 Then
+        ElseIf RCode = RETURN_BORROWED_LICENSE Then
             Return "Return Borrowed license"
-        ElseIf RCode = 4601 Then
+        ElseIf RCode = RETURN_BORROWED_LICENSE + 1 Then
             Return "Returned Borrowed license"
-        ElseIf RCode = 4700 Then
+        ElseIf RCode = INSTALL_BORROWED_LICENSE Then
             Return "Install Borrowed"
-        ElseIf RCode = 4701 Then
+        ElseIf RCode = INSTALL_BORROWED_LICENSE + 1 Then
             Return "Installed Borrowed"
-        ElseIf RCode = 4800 Then
+        ElseIf RCode = DELETE_BORROWED_LICENSE Then
             Return "Delete Borrowed license"
-        ElseIf RCode = 4801 Then
+        ElseIf RCode = DELETE_BORROWED_LICENSE + 1 Then
             Return "Response sent"
-        ElseIf RCode = 4900 Then
+        ElseIf RCode = GET_BORROWED_INFO Then
             Return "Get Borrowed Info"
-        ElseIf RCode = 4901 Then
+        ElseIf RCode = GET_BORROWED_INFO + 1 Then
             Return "Borrowed Info sent"
-        ElseIf RCode = 4950 Then
+        ElseIf RCode = GET_BORROWED_LIST Then
             Return "Borrow List"
-        ElseIf RCode = 4951 Then
+        ElseIf RCode = GET_BORROWED_LIST + 1 Then
             Return "Borrow list sent"
-        ElseIf RCode = 5000 Then
+        ElseIf RCode = GET_ANALYSIS_RESULTS Then
             Return "Analyze results"
-        ElseIf RCode = 5001 Then
+        ElseIf RCode = GET_ANALYSIS_RESULTS + 1 Then
             Return "Results sent"
-        ElseIf RCode = 9000 Then
+        ElseIf RCode = GET_FULL_DETAILS Then
             Return "Get Complete Details"
-        ElseIf RCode = 9001 Then
+        ElseIf RCode = GET_FULL_DETAILS + 1 Then
             Return "Details sent"
-        ElseIf RCode = 9001 Then
+        ElseIf RCode = DELETE_LOG Then
             Return "Delete log start"
-        ElseIf RCode = 9002 Then
+        ElseIf RCode = DELETE_LOG + 1 Then
             Return "Delete log end"
-        ElseIf RCode = 9100 Then
+        ElseIf RCode = TROUBLE_SHOOT_INFO Then
             Return "Troubleshoot start"
-        ElseIf RCode = 9101 Then
+        ElseIf RCode = TROUBLE_SHOOT_INFO + 1 Then
             Return "Troubleshoot end"
-        ElseIf RCode = 9110 Then
+        ElseIf RCode = DIAGNOSE Then
             Return "Diagnose start"
-        ElseIf RCode = 9111 Then
+        ElseIf RCode = DIAGNOSE + 1 Then
             Return "Diagnose end"
         Else
             Return "Unknown command"

@@ -100,7 +100,7 @@ Module Module2
                 Return (License.Validate(ProductName, MACAddress, MachineIP, ProductCode))
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -122,7 +122,7 @@ Module Module2
                 Return (License.Validate(ProductName, MACAddress, MachineIP, ProductCode))
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -134,7 +134,7 @@ Module Module2
             If ActivationKey = "Nil" Then Return (Encode(CHECK_PRODUCT + 2))
             Return (Encode(CHECK_PRODUCT + 1))
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -160,7 +160,7 @@ Module Module2
                 Return (ret_hid)
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -192,7 +192,7 @@ Module Module2
                 Return (InstallFlag)
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -229,7 +229,7 @@ Module Module2
                 Return (MpUsr)
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -245,7 +245,7 @@ Module Module2
                 Return ("1002")
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -288,7 +288,7 @@ Module Module2
 
             Return (ActivationKey & "," & Pkey & "," & Plicense & "," & Busr & "," & FmUsers)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -329,7 +329,7 @@ Module Module2
             CreateTempBorrowFile(Pkey & IQid)
             Return (Encode(REGISTER_BORROW + 1))
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -369,7 +369,7 @@ Module Module2
             End If
             Return (Encode(RETURN_BORROW + 1))
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -416,7 +416,7 @@ Module Module2
             End If
             Return (Encode(RETURN_BORROW + 1))
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -424,7 +424,7 @@ Module Module2
         Try
             Return (MACAddress & "," & MachineIP & "," & Now)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -458,7 +458,7 @@ Module Module2
                 Return (Pkey)
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -489,7 +489,7 @@ Module Module2
             Next Item
             Return (RemStr)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -506,7 +506,7 @@ Module Module2
             End If
             Return (content)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -532,7 +532,7 @@ Module Module2
             Registry.LocalMachine.DeleteSubKey(ProductName)
             Return ("TRUE")
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -565,7 +565,7 @@ Module Module2
             End If
             Return (HostId & "," & AcKey & "," & pkey & "," & QidbinR & "," & Iprem & "," & BorFrom & "," & MachineName & "," & MACAddress & "," & MachineIP & "," & Mpusr & "," & BrQid)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -589,7 +589,7 @@ Module Module2
             Next m
             Return (DiRet)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -621,7 +621,7 @@ Module Module2
             Next p
             Return (Anstr)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -641,7 +641,7 @@ Module Module2
             End If
             Return (RenewFlag)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -668,7 +668,7 @@ Module Module2
             Next u
             Return (RemStr)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -690,7 +690,7 @@ Module Module2
                 Return (ExpDateStr & "," & ProdTurn(2) & "," & ProdTurn(3) & "," & ProdTurn(4) & "," & ProdTurn(5))
             End If
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -702,7 +702,7 @@ Module Module2
             Registry.ClassesRoot.DeleteSubKey(pkey)
             Return ("True")
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -713,7 +713,7 @@ Module Module2
             If ReturnDt(0) = "Error" Then Return ("Error," & ReturnDt(1))
             Return (Convert.ToDateTime(ReturnDt(1)).ToString("dd-MMM-yyyy"))
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -737,7 +737,7 @@ Module Module2
             Next k
             Return (RemList)
         Catch ex As Exception
-            Return ("Error, " & ex.Message.ToString)
+            Return ("Error, " & ex.Message)
         End Try
     End Function
 
@@ -818,7 +818,7 @@ Module Module2
             AddTextParam(Cmd, Name)
             AddTextParam(Cmd, CompanyName)
             AddTextParam(Cmd, phone)
-            AddTextParam(Cmd, slistener.RemoteIpAdd.ToString)
+            AddTextParam(Cmd, slistener.RemoteIpAdd)
             Rs = Cmd.Execute()
             If Rs.BOF Or Rs.EOF Then
                 Msg = GenerateAuthCode(Regid)
@@ -832,7 +832,7 @@ Module Module2
                 AddTextParam(InsCmd, phone)
                 AddTextParam(InsCmd, email)
                 AddTextParam(InsCmd, Country)
-                AddTextParam(InsCmd, slistener.RemoteIpAdd.ToString)
+                AddTextParam(InsCmd, slistener.RemoteIpAdd)
                 AddTextParam(InsCmd, Msg)
                 AddTextParam(InsCmd, Version)
                 Rs = InsCmd.Execute()
@@ -845,7 +845,7 @@ Module Module2
                 End If
             End If
             Conn.Close()
-            Return (Ret.ToString)
+            Return (Ret)
         Catch ex As Exception
             Conn.Close()
             Return ("Error, " & ex.Message)
@@ -876,7 +876,7 @@ Module Module2
                 If Not IsDBNull(Rs.Fields(0).Value) Then Ret = Hex(Rs.Fields(0).Value)
             End If
             Conn.Close()
-            Return (Ret.ToString)
+            Return (Ret)
         Catch ex As Exception
             Conn.Close()
             Return ("Error, " & ex.Message)

@@ -237,13 +237,13 @@ Partial Public Class slistener
         LicCount = 0
 
 
-        ClientRequest = Split(UCase(data.ToString), ",")
+        ClientRequest = Split(UCase(data), ",")
 
         Dim pRequest As Int64 = Convert.ToInt64(ClientRequest(0))
         Select Case pRequest
             Case TERM
                 If Array.IndexOf(ipHostInfo.AddressList, IPAddress.Parse(RemoteIP)) = -1 Then
-                    result = "Error, Remote Terminate is blocked. Hence, " & RemoteIP.ToString & " cannot terminate QUAROTO Service at " & ipAddress.ToString
+                    result = "Error, Remote Terminate is blocked. Hence, " & RemoteIP & " cannot terminate QUAROTO Service at " & ipAddress.ToString
                     Exit Select
                 End If
                 result = "Terminated"
@@ -275,7 +275,7 @@ Partial Public Class slistener
                     If ClientRequest.Length > 3 Then
                         UName = UCase(ClientRequest(2))
                     End If
-                    RCounter = Array.IndexOf(LicenseCount, RemoteIP.ToString & "," & UCase(ClientRequest(1)) & "," & UName)
+                    RCounter = Array.IndexOf(LicenseCount, RemoteIP & "," & UCase(ClientRequest(1)) & "," & UName)
 
                     If Not RCounter = -1 Then
                         Array.Clear(LicenseCount, RCounter, 1)
@@ -302,8 +302,8 @@ Partial Public Class slistener
                 End If
 
             Case DELETE_LOG
-                If (BlockRemoteDelLogFlg = True) And Not (RemoteIP.ToString = ipAddress.ToString) Then
-                    result = "Error, Remote Log Delete is blocked. Hence, " & RemoteIP.ToString & " cannot delete Logfile from " & ipAddress.ToString
+                If (BlockRemoteDelLogFlg = True) And Not (RemoteIP = ipAddress.ToString) Then
+                    result = "Error, Remote Log Delete is blocked. Hence, " & RemoteIP & " cannot delete Logfile from " & ipAddress.ToString
                 Else
                     result = "FALSE"
                     If (File.Exists(App & "\QUAROTO.log")) Then
@@ -372,7 +372,7 @@ Partial Public Class slistener
                             Next
                         End If
 
-                        RCounter = Array.IndexOf(LicenseCount, RemoteIP.ToString & "," & UCase(ClientRequest(1)) & "," & UserName)
+                        RCounter = Array.IndexOf(LicenseCount, RemoteIP & "," & UCase(ClientRequest(1)) & "," & UserName)
                         If Not RCounter = -1 Then
                             'Most Probably a repeat call for a License request. Lets just leave it be!
                         Else
@@ -381,10 +381,10 @@ Partial Public Class slistener
                                 result = "Error, No more license available"
                             Else
                                 If LicForUse < LicCount Then
-                                    If Array.IndexOf(LicenseCount, RemoteIP.ToString & "," & UCase(ClientRequest(1)) & "," & UCase(UserName)) = -1 Then
+                                    If Array.IndexOf(LicenseCount, RemoteIP & "," & UCase(ClientRequest(1)) & "," & UCase(UserName)) = -1 Then
                                         Counter = UBound(LicenseCount) + 1
                                         ReDim Preserve LicenseCount(Counter)
-                                        LicenseCount(Counter) = RemoteIP.ToString & "," & UCase(ClientRequest(1)) & "," & UCase(UserName)
+                                        LicenseCount(Counter) = RemoteIP & "," & UCase(ClientRequest(1)) & "," & UCase(UserName)
                                         LogLicDetails(UserName, RemoteIP, ClientRequest(1), "Start")
                                     End If
 
@@ -450,8 +450,8 @@ Partial Public Class slistener
                     LogLicDetails(Uname, RemoteIP, ClientRequest(1), "License Deleted")
                 End If
             Case DELETE_REMOTE_LICENSE
-                If BlockRemoteDelFlg = True And Not (RemoteIP.ToString = ipAddress.ToString) Then
-                    result = "Error, Remote Delete is blocked. Hence, " & RemoteIP.ToString & " cannot delete license for " & ClientRequest(1) & " from " & ipAddress.ToString
+                If BlockRemoteDelFlg = True And Not (RemoteIP = ipAddress.ToString) Then
+                    result = "Error, Remote Delete is blocked. Hence, " & RemoteIP & " cannot delete license for " & ClientRequest(1) & " from " & ipAddress.ToString
                     Exit Select
                 Else
                     result = DeleteLicense(ClientRequest(1))
@@ -514,7 +514,7 @@ Partial Public Class slistener
                     End If
 
                     If TraceRequest Then
-                        LogRequest(data.ToString, True)
+                        LogRequest(data, True)
                     End If
 
                     result = ProcessRequest(data)
@@ -522,12 +522,12 @@ Partial Public Class slistener
                     UDPListener.Client.SendTo(sendBuf, localEndPoint)
                     LogMsg = CStr(Convert.ToInt32(ClientRequest(0)) + 1) & "," & result & ",<EOF>"
                     If TraceRequest Then
-                        LogRequest(LogMsg.ToString, False)
+                        LogRequest(LogMsg, False)
                     End If
                 Loop
             Catch ex As Exception
 
-                result = "Error, " & ex.Message.ToString & vbCrLf & ex.Source & vbCrLf & ex.GetType.ToString & vbCrLf & ex.StackTrace
+                result = "Error, " & ex.Message & vbCrLf & ex.Source & vbCrLf & ex.GetType.ToString & vbCrLf & ex.StackTrace
                 LogServerException(result)
                 Dim sendBuf As Byte() = Encoding.ASCII.GetBytes(result)
 
@@ -539,7 +539,7 @@ Partial Public Class slistener
 
                 If TraceRequest AndAlso ClientRequest IsNot Nothing Then
                     LogMsg = "Exception: " & CStr(Convert.ToInt32(ClientRequest(0)) + 1) & result & " With Error code " & ex.Data.ToString & ". Restarted,<EOF>"
-                    LogRequest(LogMsg.ToString, True)
+                    LogRequest(LogMsg, True)
                 End If
 
                 If AutoRecovery Then

@@ -32,21 +32,21 @@ Partial Public Class slistener
                     End If
 
                     If TraceRequest Then
-                        LogRequest(data.ToString, True)
+                        LogRequest(data, True)
                     End If
 
                     result = ProcessRequest(data)
                     handler.Send(Encoding.ASCII.GetBytes(result))
                     LogMsg = CStr(Convert.ToInt32(ClientRequest(0)) + 1) & "," & result & ",<EOF>"
                     If TraceRequest Then
-                        LogRequest(LogMsg.ToString, False)
+                        LogRequest(LogMsg, False)
                     End If
                     handler.Shutdown(SocketShutdown.Both)
                     handler.Close()
                 Loop
             Catch ex As Exception
 
-                result = "Error, " & ex.Message.ToString & vbCrLf & ex.Source & vbCrLf & ex.GetType.ToString & vbCrLf & ex.StackTrace
+                result = "Error, " & ex.Message & vbCrLf & ex.Source & vbCrLf & ex.GetType.ToString & vbCrLf & ex.StackTrace
                 LogServerException(result)
                 If handler IsNot Nothing AndAlso handler.Connected Then
                     handler.Send(Encoding.ASCII.GetBytes(result))
@@ -56,7 +56,7 @@ Partial Public Class slistener
 
                 If TraceRequest AndAlso ClientRequest IsNot Nothing Then
                     LogMsg = "Exception: " & CStr(Convert.ToInt32(ClientRequest(0)) + 1) & result & " With Error code " & ex.Data.ToString & ". Restarted,<EOF>"
-                    LogRequest(LogMsg.ToString, True)
+                    LogRequest(LogMsg, True)
                 End If
 
                 If AutoRecovery Then

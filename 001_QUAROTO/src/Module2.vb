@@ -805,7 +805,6 @@ Module Module2
         Dim Ret As String = ""
         Try
             Dim Msg As String
-            Dim remMsg As String = ""
             Dim DBpath As String = VB6.GetPath & "\License.mdb"
             If Conn.State = ADODB.ObjectStateEnum.adStateClosed Then
                 Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DBpath & ";Persist Security Info=True")
@@ -862,7 +861,6 @@ Module Module2
                 Return ("Error, Invalid Registration ID")
             End If
 
-            Dim remMsg As String = ""
             Dim DBpath As String = VB6.GetPath & "\License.mdb"
             If Conn.State = ADODB.ObjectStateEnum.adStateClosed Then
                 Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DBpath & ";Persist Security Info=True")

@@ -13,8 +13,6 @@
         QUAROTO_PR = New System.ServiceProcess.ServiceProcessInstaller()
         ' Create the QUAROTO_S ServiceInstaller object instance.
         QUAROTO_S = New System.ServiceProcess.ServiceInstaller()
-        ' Create the service type object instance.   
-        QUAROTO_ST = Nothing
         ' Set the account under which the process should run.
         QUAROTO_PR.Account = ServiceProcess.ServiceAccount.LocalSystem
         ' Set the service type.
@@ -23,8 +21,6 @@
         QUAROTO_PR.Password = Nothing
         ' Set the user name under which the process should run.
         QUAROTO_PR.Username = Nothing
-        ' Set the service type.
-        QUAROTO_ST = ServiceProcess.ServiceType.InteractiveProcess
 
         QUAROTO_S.DisplayName = "QUAROTO"
         ' Set the name under which the process should run..

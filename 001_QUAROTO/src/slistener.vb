@@ -228,10 +228,8 @@ Partial Public Class slistener
     Public Function ProcessRequest(ByVal data As String) As String
 
         Dim RCounter As Integer
-        Dim vals() As String
         Dim LicCount As Integer 'Total no. of licenses for a product
         Dim LicForUse As Integer ' no. of licenses presently in use
-        Dim PC As String
         Dim CurrInd As Integer
 
         LicCount = 0
@@ -491,8 +489,6 @@ Partial Public Class slistener
 
 
     Public Sub StartUDP()
-        Dim PCount As Integer
-        Dim client As UdpClient
 
         While True
             Try
@@ -580,15 +576,11 @@ Partial Public Class slistener
     Public Shared Function LogLicDetails(ByVal User As String, ByVal IP As String, ByVal Product As String, ByVal Action As String) As String
         'Action= Start, Stop, Shut Down, ...
         Dim objlog As System.IO.TextWriter = File.AppendText(App & "\QUAROTO.log")
-        Dim PName As String = "Not available"
         Dim MachineName2 As String
 
         Try
             MachineName2 = IP
             Dim ProductName As String = Product.Substring(Product.IndexOf("\") + 1)
-            If Not User = "" Then
-                PName = User
-            End If
             objlog.WriteLine(Action & ": " & Now.ToLongTimeString & "," & Today.ToLongDateString)
             objlog.WriteLine("User: " & User)
             objlog.WriteLine("Machine Name: " & MachineName2)
@@ -614,7 +606,6 @@ Partial Public Class slistener
     End Function
     Public Shared Function LogListnerDetails(ByVal msg As String) As String
 
-        Dim objStrName As String = System.Net.Dns.GetHostName
         Dim objLog As System.IO.TextWriter = File.AppendText(App & "\QUAROTO.log")
         Try
 
@@ -758,18 +749,8 @@ Partial Public Class slistener
         Dim rs As New ADODB.Recordset
 
         Dim strPath As String
-        Dim strSql As String
-        Dim retVal As String
-        Dim colName As String
-        Dim colVal As String
-        Dim ok As Short
-        Dim LicPath As Short
-        Dim FldNo As Short
-        LicPath = 7 'Column number of Path of License name
-        FldNo = 1 ' ClientName
         Try
             ProductName = ProductName.Substring(ProductName.IndexOf("\") + 1)
-            retVal = ""
             strPath = Compatibility.VB6.Support.GetPath() & "\License.mdb"
             If cn.State = 0 Then cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strPath & ";Persist Security Info=True", "", "", -1)
             Dim SQL As String
@@ -804,18 +785,8 @@ Partial Public Class slistener
         Dim rs As New ADODB.Recordset
 
         Dim strPath As String
-        Dim strSql As String
-        Dim retVal As String
-        Dim colName As String
-        Dim colVal As String
-        Dim ok As Short
-        Dim LicPath As Short
-        Dim FldNo As Short
-        LicPath = 7 'Column number of Path of License name
-        FldNo = 1 ' ClientName
         Try
             ProductName = ProductName.Substring(ProductName.IndexOf("\") + 1)
-            retVal = ""
             strPath = Compatibility.VB6.Support.GetPath() & "\License.mdb"
             If cn.State = 0 Then cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strPath & ";Persist Security Info=True", "", "", -1)
             Dim SQL As String
